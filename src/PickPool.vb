@@ -1739,7 +1739,7 @@ Public Class PickPool
                 ' Without an account name, only the select list is cleared.
                 If (ResetContent) AndAlso (m_sAcctName <> "") Then
                     'log back in to the account
-                    If (MvspPick.mvsp832()) AndAlso (MvspPick.platform.ToLower() = "d3") Then
+                    If (MvspPick.mvsp832) AndAlso (MvspPick.platform.ToLower() = "d3") Then
                         ' On D3, when mvsp832 returns True, the account name is followed by the
                         ' attribute mark and 1, and the WHO check is not used.
                         ResetContent = MvspPick.Logto(m_sAcctName & sStringVar & "1", m_sAcctPassword, useTimeout)
