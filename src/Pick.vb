@@ -2493,7 +2493,7 @@ Public Class Pick
         If localCertificates.Count > (m_nValidateCertCounter + 1) Then
             m_nValidateCertCounter += 1
             Return localCertificates.Item(m_nValidateCertCounter)
-        ElseIf localCertificates.Count > m_nValidateCertCounter Then
+        ElseIf m_nValidateCertCounter >= 0 AndAlso localCertificates.Count > m_nValidateCertCounter Then
             Return localCertificates.Item(m_nValidateCertCounter)
         Else
             Return Nothing

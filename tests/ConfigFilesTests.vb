@@ -1,6 +1,4 @@
 Imports System.IO
-Imports welravo.MVSP
-Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
