@@ -1175,6 +1175,7 @@ Public Class Pick
             End If
         Else
             'bail as only query sort and list work
+            SetInUse(False)
             Throw New System.Exception("Invalid Query command")
         End If
     End Sub
