@@ -1267,10 +1267,10 @@ Public Class PickPool
         Catch monitorEx As Exception
         End Try
 
-        ' A pool left with no connections at all is refilled to MinCapacity. The status from this
-        ' grow is discarded.
+        ' A pooling pool left with no connections at all is refilled to MinCapacity. The status
+        ' from this grow is discarded.
         If nPoolSize = 0 Then
-            If m_nMinCapacity > 0 Then
+            If m_nMinCapacity > 0 AndAlso m_bConnectionPoolingSupported Then
                 Grow(m_nMinCapacity, 0, "")
             End If
         End If
@@ -1851,6 +1851,8 @@ Public Class PickPool
         m_bConnectionPoolingSupported = False
         SetConnectionPoolingSupported = CreateContent(StatusCode, StatusMessage, True)
         If SetConnectionPoolingSupported Is Nothing Then
+            StatusCode = 0
+            StatusMessage = ""
             SetConnectionPoolingSupported = CreateContent(StatusCode, StatusMessage)
             If Not SetConnectionPoolingSupported Is Nothing Then
                 m_bConnectionPoolingSupported = SetConnectionPoolingSupported.ConnectionPoolingSupported()

@@ -7,6 +7,8 @@ Public MustInherit Class StandInTest
     Implements IDisposable
 
     Protected ReadOnly Server As New MvspServer()
+    ''' <summary>Pools the test opened; they are closed at its end.</summary>
+    Protected ReadOnly Pools As New List(Of PickPool)
 
     Protected Sub New()
         Server.AddUser("mvsp:secret")
@@ -39,6 +41,9 @@ Public MustInherit Class StandInTest
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        For Each pool As PickPool In Pools
+            pool.ClosePool()
+        Next
         Server.Stop()
     End Sub
 End Class
