@@ -25,13 +25,17 @@ Public Class ConnectTests
                 Function(p) p.Connect(properties),
                 Function(p) p.Connect("127.0.0.1", Server.Port, "mvsp", "secret"),
                 Function(p) p.Connect("127.0.0.1", Server.Port, "mvsp", "secret", False, Pick.eLicenseType.LicenseTypeUser),
-                Function(p) p.Connect("127.0.0.1", Server.Port, "mvsp", "secret", False, False)}
+                Function(p) p.Connect("127.0.0.1", Server.Port, "mvsp", "secret", False, False),
+                Function(p)
+                    p.mvBaseAutoConnect = True
+                    Return p.Connect("127.0.0.1", Server.Port, "mvsp", "secret")
+                End Function}
             Dim pick As New Pick()
             Assert.True(overload(pick), pick.statusMessage)
             AssertConnected(pick)
             picks.Add(pick)
         Next
-        Assert.Equal({1, 2, 3, 4}, picks.ConvertAll(Function(p) p.connectedPib))
+        Assert.Equal({1, 2, 3, 4, 5}, picks.ConvertAll(Function(p) p.connectedPib))
     End Sub
 
     <Fact>

@@ -137,26 +137,27 @@ Public Class PoolTests
         Assert.Equal("", Info(pool))
     End Sub
 
-    Private Shared Function TakeLater(ByVal pool As PickPool) As Thread
-        Dim taker As New Thread(Sub()
-                                    Dim pick As Pick = Nothing
-                                    Dim code As Integer
-                                    Dim message As String = ""
-                                    pool.GetConnection(pick, code, message)
-                                End Sub)
-        taker.Start()
-        Return taker
-    End Function
-
-    <Fact>
-    Public Sub WaitsAtTheMaximumAndTheLimit()
-        Dim pool As PickPool = Opened(1, 1)
+    ''' <summary>Holds a connection while another thread asks for one: that one waits until the
+    ''' connection is released.</summary>
+    Private Shared Sub AssertWaitsForRelease(ByVal pool As PickPool)
         Dim held As Pick = Take(pool)
-        Dim waiter As Thread = TakeLater(pool)
+        Dim waiter As New Thread(Sub()
+                                     Dim pick As Pick = Nothing
+                                     Dim code As Integer
+                                     Dim message As String = ""
+                                     pool.GetConnection(pick, code, message)
+                                 End Sub)
+        waiter.Start()
         Thread.Sleep(300)
         Assert.True(waiter.IsAlive)
         Give(pool, held)
         Assert.True(waiter.Join(5000))
+    End Sub
+
+    <Fact>
+    Public Sub WaitsAtTheMaximumAndTheLimit()
+        Dim pool As PickPool = Opened(1, 1)
+        AssertWaitsForRelease(pool)
         Assert.Equal("1|1", Info(pool))
 
         pool.MaxWaitTime = 300
@@ -171,12 +172,7 @@ Public Class PoolTests
                                 p.PoolLimitable = True
                                 p.LimitCapacity = 1
                             End Sub)
-        held = Take(pool)
-        waiter = TakeLater(pool)
-        Thread.Sleep(300)
-        Assert.True(waiter.IsAlive)
-        Give(pool, held)
-        Assert.True(waiter.Join(5000))
+        AssertWaitsForRelease(pool)
         Assert.Equal({2, 0, 1, 0, 0, 1, 0, 0}, Stats(pool))
     End Sub
 
@@ -184,12 +180,7 @@ Public Class PoolTests
     Public Sub WaitsForALicenceOrFailsWithoutOne()
         Server.PoolLicences = 1
         Dim pool As PickPool = Opened(1, 3)
-        Dim held As Pick = Take(pool)
-        Dim waiter As Thread = TakeLater(pool)
-        Thread.Sleep(300)
-        Assert.True(waiter.IsAlive)
-        Give(pool, held)
-        Assert.True(waiter.Join(5000))
+        AssertWaitsForRelease(pool)
         Assert.Equal({2, 0, 1, 0, 1, 0, 0, 0}, Stats(pool))
         pool.ClosePool()
 
