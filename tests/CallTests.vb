@@ -82,6 +82,7 @@ Public Class CallTests
                                      Thread.Sleep(500)
                                      pick.ForceClose = True
                                  End Sub)
+        closer.IsBackground = True
         closer.Start()
         Dim subroutine As Pick.mvSubroutine = pick.MvSub("SLEEP", 1)
         subroutine.SetArgs(0, "4")

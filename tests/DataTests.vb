@@ -168,6 +168,7 @@ Public Class DataTests
                                       subroutine.SetArgs(0, "2")
                                       subroutine.MvCall()
                                   End Sub)
+        sleeper.IsBackground = True
         sleeper.Start()
         Thread.Sleep(500)
         Assert.Equal("", pick.FileRead("MD", "X"))

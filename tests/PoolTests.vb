@@ -147,6 +147,7 @@ Public Class PoolTests
                                      Dim message As String = ""
                                      pool.GetConnection(pick, code, message)
                                  End Sub)
+        waiter.IsBackground = True
         waiter.Start()
         Thread.Sleep(300)
         Assert.True(waiter.IsAlive)
@@ -244,13 +245,14 @@ Public Class PoolTests
     <Fact>
     Public Sub ClosePoolFailsWaitersClosesAllAndReopens()
         Dim pool As PickPool = Opened(1, 1)
-        pool.MaxWaitTime = 0
+        pool.MaxWaitTime = 20000
         Dim held As Pick = Take(pool)
         Dim code As Integer
         Dim waiter As New Thread(Sub()
                                      Dim pick As Pick = Nothing
                                      pool.GetConnection(pick, code, "")
                                  End Sub)
+        waiter.IsBackground = True
         waiter.Start()
         Thread.Sleep(300)
         Assert.True(pool.ClosePool())
