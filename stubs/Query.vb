@@ -93,12 +93,13 @@ Partial Class Session
             Dim columns As New List(Of Integer)
             Dim idSupp As Boolean = Tokens(Field(f, 11)).Exists(Function(t) t.ToUpperInvariant() = "ID-SUPP")
             For Each name As String In Tokens(Field(f, 5))
+                Dim attribute As Integer = Column(name, dict)
                 If name.ToUpperInvariant() = "ID-SUPP" Then
                     idSupp = True
-                ElseIf Column(name, dict) < 0 Then
+                ElseIf attribute < 0 Then
                     Return "[" & name & "] is not in the dictionary"
                 Else
-                    columns.Add(Column(name, dict))
+                    columns.Add(attribute)
                 End If
             Next
             For Each id As String In ids

@@ -317,10 +317,8 @@ Partial Friend Class Session
                     files("DICT " & fileName) = New SortedDictionary(Of String, String)(StringComparer.Ordinal)
                     Return AM & "[417] File '" & fileName & "' created."
                 Case "COUNT"
-                    If FindFile(fileName) Is Nothing Then
-                        Return NoFile(fileName)
-                    End If
-                    Return AM & FindFile(fileName).Count
+                    Dim file As SortedDictionary(Of String, String) = FindFile(fileName)
+                    Return If(file Is Nothing, NoFile(fileName), AM & file.Count)
             End Select
             If verb <> "" AndAlso files("MD").ContainsKey(verb) AndAlso command.Contains("(U7C)") Then
                 Return AM & AM & If(m_Server.PoolLicences > 0, "1", "0")
@@ -479,7 +477,7 @@ Partial Friend Class Session
                 Next
             End SyncLock
         End If
-        Dim order As Comparison(Of String()) = Function(a, b) If(String.CompareOrdinal(a(0), b(0)) <> 0, String.CompareOrdinal(a(0), b(0)), String.CompareOrdinal(a(1), b(1)))
+        Dim order As Comparison(Of String()) = Function(a, b) If(a(0) <> b(0), String.CompareOrdinal(a(0), b(0)), String.CompareOrdinal(a(1), b(1)))
         entries.Sort(order)
         Dim given() As String = {Field(f, 2), Field(f, 3)}
         Dim found() As String = Nothing

@@ -17,10 +17,9 @@ Public MustInherit Class StandInTest
     End Sub
 
     ''' <summary>Starts the server once the test has set its licences or certificate.</summary>
-    Protected Function Start() As MvspServer
+    Protected Sub Start()
         Server.Start()
-        Return Server
-    End Function
+    End Sub
 
     Protected Function Connected() As Pick
         If Server.Port = 0 Then
