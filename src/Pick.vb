@@ -519,6 +519,11 @@ Public Class Pick
                     End If
                     setConnectPos = i
                     setConnectXML = "T" & strarray
+                    strarray = GetConnectXml("E" & i)
+                    If strarray = "*Not Exist*" Then
+                        Exit For
+                    End If
+                    setConnectXML = "E" & strarray
                 Next
             Catch ex2 As Exception
                 Return False
@@ -1138,6 +1143,7 @@ Public Class Pick
 
         ' Set in-use flag to detect attempts by multiple threads to use the same Pick object
         If Not SetInUse(True) Then
+            SetErrorCode(2033)
             Throw New System.Exception(Me.statusMessage)
         End If
 
@@ -2313,8 +2319,8 @@ Public Class Pick
                             Exit For
                         Else
                             'error so shutdown
-                            SetErrorCode(CInt(ConnectError(id)))
                             Dim b As Boolean = CloseConnection()
+                            SetErrorCode(CInt(ConnectError(id)))
                             Return False
                         End If
                     End If
@@ -2350,18 +2356,18 @@ Public Class Pick
                 End If
                 If responsedata.Contains("ERROR: Bad Account or Account Password") Or _
                         responsedata.Contains("USER-ID?") Then
-                    SetErrorCode(2003)
                     Dim b As Boolean = CloseConnection()
+                    SetErrorCode(2003)
                     Return False
                 End If
                 If responsedata.Contains("unavailable on Server") Then
-                    SetErrorCode(2006)
                     Dim b As Boolean = CloseConnection()
+                    SetErrorCode(2006)
                     Return False
                 End If
                 If responsedata.Contains("PickDP Server") Then
-                    SetErrorCode(2007)
                     Dim b As Boolean = CloseConnection()
+                    SetErrorCode(2007)
                     Return False
                 End If
                 If responsedata.Contains("Too many users") Or _

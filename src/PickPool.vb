@@ -1003,9 +1003,9 @@ Public Class PickPool
                     End If
 
                     'if the pool came down below minimum because reset content failed or pool closing flag set
-                    If m_bPoolOpen AndAlso nAvailableConnectionCount < m_nMinCapacity Then
-                        ' After a kept connection the count includes it, so only a closed
-                        ' connection can take the pool below MinCapacity and trigger a regrow.
+                    If m_bPoolOpen AndAlso bObjectExpired AndAlso nAvailableConnectionCount < m_nMinCapacity Then
+                        ' Only a closed connection triggers a regrow; a kept one leaves a pool
+                        ' below MinCapacity (AutoGrowToMinimum off) as it is.
                         ' Example: MinCapacity 3, two others left and this one closed: Grow is
                         ' asked for 1.
                         Dim nGrowStatusCode As Integer = 0

@@ -18,7 +18,7 @@ Partial Class Session
         Dim rows As New List(Of String)
         Dim failure As String = RunQuery(f, rows)
         If failure <> "" Then
-            WriteText("[MVSP000]|" & failure & "|[MVSP001]")
+            WriteText("[MVSP000]" & failure & "|[MVSP001]")
             Return
         End If
         Dim stream As New MemoryStream

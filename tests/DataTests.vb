@@ -171,6 +171,9 @@ Public Class DataTests
         sleeper.IsBackground = True
         sleeper.Start()
         Thread.Sleep(500)
+        Dim failure As Exception = Assert.ThrowsAny(Of Exception)(Sub() pick.ExecuteQuery("LIST", "MD", "", "", "", ""))
+        Assert.Equal(2033, pick.statusCode)
+        Assert.Equal(pick.statusMessage, failure.Message)
         Assert.Equal("", pick.FileRead("MD", "X"))
         Assert.Equal(2033, pick.statusCode)
         Assert.True(sleeper.Join(10000))

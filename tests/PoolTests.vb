@@ -213,6 +213,8 @@ Public Class PoolTests
 
         pool = Opened(2, 3, Sub(p) p.AutoGrowToMinimum = False)
         Assert.Equal("1|0", Info(pool))
+        Give(pool, Take(pool))
+        Assert.Equal("1|0", Info(pool))
         Assert.Equal(2, Server.OpenConnections)
 
         pool = Opened(1, 3, Sub(p) p.ReducedToMinimum = True)

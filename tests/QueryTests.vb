@@ -49,7 +49,7 @@ Public Class QueryTests
         Dim pick As Pick = WithOrders()
         pick.ExecuteQuery("LIST", "NOSUCH", "", "", "*A1", "")
         Assert.Equal(1, pick.statusCode)
-        Assert.Contains("NOSUCH", pick.statusMessage)
+        Assert.Equal("[401] File 'NOSUCH' not found", pick.statusMessage)
         Assert.Equal(0, pick.MVResultSetGetRowCount())
         Assert.Empty(Rows(pick))
 
