@@ -3,19 +3,20 @@ Imports System.IO
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class ConfigFilesTests
+    Friend Shared ReadOnly Dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "WelraVo", "MVSP")
+
     <Fact>
     Public Sub NewPickWritesMissingFilesAndTakesMessagesFromThem()
-        Dim dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "WelraVo", "MVSP")
         For Each name In {"config.xml", "messages.xml", "connect.xml"}
-            File.Delete(Path.Combine(dir, name))
+            File.Delete(Path.Combine(Dir, name))
         Next
 
         Dim pick As New Pick()
         For Each name In {"config.xml", "messages.xml", "connect.xml"}
-            Assert.True(File.Exists(Path.Combine(dir, name)), name)
+            Assert.True(File.Exists(Path.Combine(Dir, name)), name)
         Next
 
-        Dim messages As String = Path.Combine(dir, "messages.xml")
+        Dim messages As String = Path.Combine(Dir, "messages.xml")
         File.WriteAllText(messages, File.ReadAllText(messages).Replace("Not connected to Database", "Not connected (edited)"))
         pick = New Pick()
         Assert.Equal("", pick.FileRead("MD", "X"))
@@ -23,28 +24,29 @@ Public Class ConfigFilesTests
         Assert.Equal("Not connected (edited)", pick.statusMessage)
         File.Delete(messages)
     End Sub
+End Class
+
+''' <summary>The slow connect, driven by config.xml and connect.xml, against the stand-in.</summary>
+Public Class SlowConnectTests
+    Inherits StandInTest
 
     <Fact>
     Public Sub SlowConnectReportsTheConnectXmlErrorOfTheBanner()
-        Dim dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "WelraVo", "MVSP")
-        Dim config As String = Path.Combine(dir, "config.xml")
+        Dim config As String = Path.Combine(ConfigFilesTests.Dir, "config.xml")
         Dim pick As New Pick()
         File.WriteAllText(config, File.ReadAllText(config).Replace("</Configuration>", "<turboconnect>No</turboconnect></Configuration>"))
-        Dim server As New MvspServer()
-        server.AddUser("mvsp:secret")
-        server.Start()
+        Start()
         Try
             For Each connectXml In {False, True}
                 If connectXml Then
-                    File.Delete(Path.Combine(dir, "connect.xml"))
+                    File.Delete(Path.Combine(ConfigFilesTests.Dir, "connect.xml"))
                 End If
                 pick = New Pick()
-                Assert.False(pick.Connect("127.0.0.1", server.Port, "mvsp", "secret"))
+                Assert.False(pick.Connect("127.0.0.1", Server.Port, "mvsp", "secret"))
                 Assert.Equal(2004, pick.statusCode)
                 Assert.Equal("Cannot connect to D3 Socket Server Process", pick.statusMessage)
             Next
         Finally
-            server.Stop()
             File.Delete(config)
         End Try
     End Sub
