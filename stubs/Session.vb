@@ -228,6 +228,7 @@ Partial Friend Class Session
         Dim rest As String = If(space < 0, "", command.Substring(space + 1))
         Select Case verb
             Case "EXIT"
+                m_Server.Closed(Me)
                 Send(0, "")
                 Return False
             Case "PING"
