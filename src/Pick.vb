@@ -171,7 +171,9 @@ Public Class Pick
 
         'Ensure fields has been defined
         If intrulemodule = "" Then
-            SetErrorCode(2100)
+            SetErrorCode(2024)
+            SetInUse(False)
+            Return ""
         End If
 
         Const ctrlFM As Char = ChrW(254)
@@ -812,7 +814,7 @@ Public Class Pick
 
         FileCmd = "DELETE"
         Corefile(FileCmd, filePath, itemId)
-        FileDelete = True
+        FileDelete = (intStatusCode = 0)
     End Function
 
     ''' <summary>
@@ -827,7 +829,7 @@ Public Class Pick
 
         FileCmd = "RELEASE"
         Corefile(FileCmd, filePath, itemId)
-        FileRelease = True
+        FileRelease = (intStatusCode = 0)
     End Function
 
     ''' <summary>
@@ -843,7 +845,7 @@ Public Class Pick
 
         FileCmd = "WRITE"
         Corefile(FileCmd, filePath, itemId & ChrW(254) & itemBody)
-        FileWrite = True
+        FileWrite = (intStatusCode = 0)
     End Function
 
     ''' <summary>
@@ -865,7 +867,7 @@ Public Class Pick
 
         FileCmd = "WRITEV"
         Corefile(FileCmd, filePath, itemId & ChrW(254) & attributeBody, attribute)
-        FileWritev = True
+        FileWritev = (intStatusCode = 0)
 
     End Function
 
@@ -884,7 +886,7 @@ Public Class Pick
         Dim FileCc As String
         FileCc = "WRITEU"
         Corefile(FileCc, filePath, itemId & ChrW(254) & itemBody)
-        FileWriteu = True
+        FileWriteu = (intStatusCode = 0)
 
     End Function
 
@@ -908,7 +910,7 @@ Public Class Pick
         Dim FileCmd As String
         FileCmd = "WRITEVU"
         Corefile(FileCmd, filePath, itemId & ChrW(254) & attributeBody, attribute)
-        FileWritevu = True
+        FileWritevu = (intStatusCode = 0)
 
     End Function
 
@@ -924,7 +926,7 @@ Public Class Pick
 
         FileCmd = "SELECT"
         Corefile(FileCmd, filePath, "")
-        FileSelect = True
+        FileSelect = (intStatusCode = 0)
         intEol = False
 
     End Function
@@ -965,7 +967,7 @@ Public Class Pick
 
         FileCmd = "CACHERELEASE"
         Corefile(FileCmd, filePath, "")
-        FileCacheRelease = True
+        FileCacheRelease = (intStatusCode = 0)
     End Function
 
     'used by the File Class
@@ -1935,8 +1937,9 @@ Public Class Pick
 
     ''' <summary>
     ''' Set certificate validation. Ignore = no validation; 
-    ''' Validate = validate but ignore; Required = validate 
-    ''' and abort if certificate is not validated. Validation 
+    ''' Validate = the server certificate must be trusted, issued to 
+    ''' the host and unexpired; Required = as Validate, and abort 
+    ''' if no certificate was received. With a function, validation 
     ''' is true if function returns true. If a certificate is 
     ''' not specified, the default client certificate resource file will be 
     ''' encrypted by the predefined client pfx file . The default client certificate 
@@ -2232,7 +2235,7 @@ Public Class Pick
                 If Not m_ValidateCertCollection Is Nothing Then
                     ValidateCerts = m_ValidateCertCollection
                 Else
-                    Dim DefaultClientCertificate As String = Reflection.Assembly.GetExecutingAssembly.Location & "\client.pfx"
+                    Dim DefaultClientCertificate As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) & "\client.pfx"
                     Dim DefaultClientCertificatePassword As String = ""
 
                     ' Check if SetCertificateResource was called to set a new client certificate; if so, use it.
@@ -2250,7 +2253,7 @@ Public Class Pick
                 End If
 
                 m_bValidateCertReceived = False
-                sslStream.AuthenticateAsClient(hostName, ValidateCerts, SslProtocols.Default, False)
+                sslStream.AuthenticateAsClient(hostName, ValidateCerts, SslProtocols.Tls12, True)
                 ' this may be unnecessary as the authentication probably throws an error if the authentication fails
                 If sslStream.IsAuthenticated = False Then
                     Return False
@@ -2515,10 +2518,10 @@ Public Class Pick
                 Dim expirationDate As String = certificate.GetExpirationDateString()
                 Dim Subject As String = certificate.Subject
                 Dim Issuer As String = certificate.Issuer
-                If DateTime.Parse(expirationDate) > Date.Now Then
+                If DateTime.Parse(expirationDate) > Date.Now AndAlso sslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
                     Return True
                 Else
-                    'certificate expired
+                    'certificate expired, not trusted or not issued to the host
                     Return False
                 End If
             Else
@@ -3600,19 +3603,19 @@ Public Class Pick
         sv2 = CInt(ary(1))
         sv3 = CInt(ary(2))
 
-        If sv1 >= 1 And sv2 >= 2 Then
+        If (sv1 >= 1 And sv2 >= 2) Or sv1 >= 2 Then
             ai35122 = True
         End If
 
-        If sv1 >= 1 And sv2 >= 4 Then
+        If (sv1 >= 1 And sv2 >= 4) Or sv1 >= 2 Then
             ai35456 = True
         End If
 
-        If sv1 >= 1 And sv2 >= 5 Then
+        If (sv1 >= 1 And sv2 >= 5) Or sv1 >= 2 Then
             ai35867 = True
         End If
 
-        If sv1 >= 1 And sv2 >= 8 And sv3 >= 8 Then
+        If (sv1 >= 1 And sv2 >= 8 And sv3 >= 8) Or (sv1 >= 1 And sv2 >= 9) Or sv1 >= 2 Then
             mvsp832 = True
         End If
 

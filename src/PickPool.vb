@@ -351,6 +351,7 @@ Public Class PickPool
                 ' Only raising the limit wakes waiters, so each one re-checks against the higher
                 ' limit. A lower limit takes effect at the next check-out.
                 SyncLock (m_PoolLock)
+                    m_nLimitCapacity = Value
                     SignalAllWaiters()
                 End SyncLock
             End If
@@ -1014,6 +1015,12 @@ Public Class PickPool
                         ' Grow reports into local variables so the caller's result reflects only
                         ' the check-in.
                         Grow(m_nMinCapacity - nAvailableConnectionCount, nGrowStatusCode, sGrowStatusMessage)
+                        ' A waiter gets the connection grown in place of the closed one.
+                        SyncLock (m_PoolLock)
+                            If m_PicksCheckedIn.Count > 0 Then
+                                SignalWaiter()
+                            End If
+                        End SyncLock
                     End If
                 Else
                     nStatusCode = c_nError_ConnectNotFound
@@ -1306,11 +1313,17 @@ Public Class PickPool
             'until pick object is returned or await time out loop around
             While PickObject Is Nothing AndAlso m_bPoolOpen AndAlso PoolWaiterObj.TimedOut = False
                 'add an wait/signal event to wake
-                m_ConnectWaiters.Enqueue(PoolWaiterObj)
                 ' The waiter enqueues itself again on every pass because SignalWaiter dequeues it
                 ' when signaling. Each pass waits a full m_nMaxWaitTime, so when another thread
-                ' takes the freed connection first, the total wait can exceed it.
-                m_nConnectWaiters += 1
+                ' takes the freed connection first, the total wait can exceed it. A connection
+                ' checked in before the waiter was queued wakes the first waiter at once.
+                SyncLock (m_PoolLock)
+                    m_ConnectWaiters.Enqueue(PoolWaiterObj)
+                    m_nConnectWaiters += 1
+                    If m_PicksCheckedIn.Count > 0 Then
+                        SignalWaiter()
+                    End If
+                End SyncLock
                 LogDebugMessage("WaitForCheckIn()_Added wait event to m_nConnectWaiters", True)
 
                 'start wait
@@ -1355,8 +1368,14 @@ Public Class PickPool
         Try
             While m_PicksCheckedOut.Count >= m_nLimitCapacity AndAlso m_bPoolOpen AndAlso PoolWaiterObj.TimedOut = False
                 'add an wait/signal event to wake
-                m_ConnectWaiters.Enqueue(PoolWaiterObj)
-                m_nConnectWaiters += 1
+                ' A check-in before the waiter was queued wakes the first waiter at once.
+                SyncLock (m_PoolLock)
+                    m_ConnectWaiters.Enqueue(PoolWaiterObj)
+                    m_nConnectWaiters += 1
+                    If m_PicksCheckedOut.Count < m_nLimitCapacity Then
+                        SignalWaiter()
+                    End If
+                End SyncLock
 
                 'start wait
                 If Not PoolWaiterObj.WaitForSignal(m_nMaxWaitTime) OrElse m_bPoolClosing Then
@@ -1715,6 +1734,10 @@ Public Class PickPool
         Catch ex As Exception
             nStatusCode = c_nError_Exception
             sStatusMessage = ex.Message
+            If MvspPick IsNot Nothing Then
+                MvspPick.CloseConnection()
+                MvspPick = Nothing
+            End If
         End Try
         LogDebugMessage("CreateContent()_Exit", True)
         Return (MvspPick)

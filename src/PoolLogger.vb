@@ -10,8 +10,9 @@ Public Class PoolLogger
     ''' </summary>
     Private Const c_nMaxFileSize As Long = 200 * 1024 * 1024
     ''' <summary>
-    ''' Starts at 1, so the first rotation only renames the log to ".1". It grows by one per
-    ''' rotation, so the next one first moves ".1" to ".2".
+    ''' Starts at 1 and is first moved past the rotated files already there, so a rotation moves
+    ''' ".1" to ".2" (and so on, highest first) before it renames the log to ".1". It grows by one
+    ''' per rotation.
     ''' </summary>
     Private m_nMaxNumOfFiles As Integer = 1
     Private Const c_sLogFileName As String = "MSVP_VBClient.log"
@@ -39,12 +40,15 @@ Public Class PoolLogger
     Public Function Log(ByVal LogMessage As String) As Boolean
         Try
             ' An empty path, which holds until readAndSetLogPath succeeds, returns False without
-            ' writing. An I/O error is printed to the console and still returns True.
+            ' writing. An I/O error is printed to the console and returns False.
             If m_FilePath <> "" Then
 
                 SyncLock m_LogLock
 
                     If File.Exists(m_FilePath) AndAlso New FileInfo(m_FilePath).Length > c_nMaxFileSize Then
+                        While File.Exists(m_FilePath + "." + m_nMaxNumOfFiles.ToString())
+                            m_nMaxNumOfFiles += 1
+                        End While
                         ' Counting down moves the highest number first, so no rename targets a
                         ' name still in use.
                         For count As Integer = m_nMaxNumOfFiles - 1 To 1 Step -1
@@ -69,6 +73,7 @@ Public Class PoolLogger
             End If
         Catch ex As Exception
             Console.WriteLine("Exception caught while writting the log: {0}", ex.Message)
+            Return False
         End Try
         Return True
     End Function

@@ -19,6 +19,8 @@ Public Class MvspServer
     ''' <summary>A PKCS#12 certificate: when set, the server speaks TLS instead of plain TCP.</summary>
     Public Property CertificateFile As String = ""
     Public Property CertificatePassword As String = ""
+    ''' <summary>The server version the connect data reports.</summary>
+    Public Property Version As String = "1.9.8"
     ''' <summary>The certificate the last TLS client presented, or Nothing.</summary>
     Public Property ClientCertificate As X509Certificate
 

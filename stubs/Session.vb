@@ -71,7 +71,7 @@ Partial Friend Class Session
         Dim autoConnect As Boolean = False
         If m_Server.Certificate IsNot Nothing Then
             Dim ssl As New SslStream(m_Stream, False, Function(sender, certificate, chain, errors) True)
-            ssl.AuthenticateAsServer(m_Server.Certificate, True, SslProtocols.Default, False)
+            ssl.AuthenticateAsServer(m_Server.Certificate, True, SslProtocols.Tls12, False)
             m_Server.ClientCertificate = ssl.RemoteCertificate
             m_Stream = ssl
             licence = ReadClientId()
@@ -102,7 +102,7 @@ Partial Friend Class Session
                 Return False
             End If
         End If
-        Send(0, "MVSP Server 1.9.8" & VM & "100001" & AM & "Connected to line " & Line & " on D3" & AM & "MVSP stand-in" & VM & "1")
+        Send(0, "MVSP Server " & m_Server.Version & VM & "100001" & AM & "Connected to line " & Line & " on D3" & AM & "MVSP stand-in" & VM & "1")
         Return True
     End Function
 

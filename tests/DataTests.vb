@@ -36,6 +36,10 @@ Public Class DataTests
         Assert.Contains("not on file", pick.statusMessage)
         Assert.Equal("", pick.FileRead("NOSUCH", "1"))
         Assert.Contains("NOSUCH", pick.statusMessage)
+
+        ' A 2.0 server has the features of every 1.x version.
+        Server.Version = "2.0.1"
+        Assert.Equal("end", Connected().FileReadv("ORDERS", "large", 2))
     End Sub
 
     <Fact>

@@ -280,7 +280,19 @@ Public Class PoolTests
 
             File.WriteAllText(config, folder)
             Opened(1, 1).ClosePool()
-            Assert.Contains("OpenPool()_Start", File.ReadAllText(Path.Combine(folder, "MSVP_VBClient.log")))
+            Dim log As String = Path.Combine(folder, "MSVP_VBClient.log")
+            Assert.Contains("OpenPool()_Start", File.ReadAllText(log))
+
+            ' After a restart, a log over 200 MiB is rotated past the ".1" of the earlier run.
+            File.WriteAllText(log & ".1", "earlier")
+            Using big As FileStream = File.OpenWrite(log)
+                big.SetLength(201L * 1024 * 1024)
+            End Using
+            Dim restarted As New PoolLogger()
+            restarted.readAndSetLogPath()
+            Assert.True(restarted.Log("after restart"))
+            Assert.Equal("earlier", File.ReadAllText(log & ".2"))
+            Assert.Equal("after restart" & vbCrLf, File.ReadAllText(log))
         Finally
             File.Delete(config)
             PoolLogger.GetInstance.readAndSetLogPath()
