@@ -1316,11 +1316,12 @@ Public Class PickPool
                 ' The waiter enqueues itself again on every pass because SignalWaiter dequeues it
                 ' when signaling. Each pass waits a full m_nMaxWaitTime, so when another thread
                 ' takes the freed connection first, the total wait can exceed it. A connection
-                ' checked in before the waiter was queued wakes the first waiter at once.
+                ' checked in, or the pool closed, before the waiter was queued wakes the first
+                ' waiter at once.
                 SyncLock (m_PoolLock)
                     m_ConnectWaiters.Enqueue(PoolWaiterObj)
                     m_nConnectWaiters += 1
-                    If m_PicksCheckedIn.Count > 0 Then
+                    If m_PicksCheckedIn.Count > 0 OrElse Not m_bPoolOpen Then
                         SignalWaiter()
                     End If
                 End SyncLock
