@@ -30,7 +30,6 @@ Public Class Pick
     Dim intRC As Integer
     Dim intEol As Boolean
     Dim intFileErr As String
-    Dim mvspfuncs As New Functions
     Dim resultset As Object
     Dim ConnectSearch(50) As String
     Dim ConnectTerminate(50) As String
@@ -96,7 +95,6 @@ Public Class Pick
     Dim MVSPLogFlag As Boolean = False
     Dim clientversion As String = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly.Location).FileVersion.ToString()
 
-    Friend rmtmp
     Friend ns As NetworkStream
     Friend sslStream As SslStream = Nothing
     Friend tcpcli As TcpClient
@@ -144,9 +142,7 @@ Public Class Pick
         ' Call the subroutine module and pass up to 9 parameters
         Dim strsend As String
         Dim strrec As String
-        Dim rename As Boolean
         Dim resultls As String
-        Dim err As Integer
         Dim errmsg As String
         Dim success As Boolean = False
         Dim UseBlockWrite As Boolean = False
@@ -181,8 +177,6 @@ Public Class Pick
         'Prepare the strings for sending to the server
         strsend = ""
         resultls = ""
-
-        rename = False
 
         'Build the String
         strsend = "CALL "
@@ -974,7 +968,6 @@ Public Class Pick
     Private Function Corefile(ByVal cmd As String, ByVal filePath As String, ByVal itemId As String, Optional ByVal attribute As Integer = -99) As String
         '------------------------------------------------------------------------------------
 
-        Dim strError As String
         Dim strsend As String
         Dim strrec As String
         Dim success As Boolean = False
@@ -1063,9 +1056,9 @@ Public Class Pick
             If intStatusCode = intServerError Then
                 Corefile = "" 'Subroutine aborted so trash returned data
             Else
-                SetFileErrorCode(Convert.ToInt32(mvspfuncs.Extract(strrec, 1)), mvspfuncs.Extract(strrec, 2))
-                intRC = Convert.ToInt32(mvspfuncs.Extract(strrec, 1))
-                Corefile = mvspfuncs.Delete(strrec, 1)
+                SetFileErrorCode(Convert.ToInt32(mvspfunctions.Extract(strrec, 1)), mvspfunctions.Extract(strrec, 2))
+                intRC = Convert.ToInt32(mvspfunctions.Extract(strrec, 1))
+                Corefile = mvspfunctions.Delete(strrec, 1)
                 If intRC > 0 Then
                     Corefile = ""
                 End If
@@ -1213,7 +1206,6 @@ Public Class Pick
             Dim endmsg As String = "[MVSP001]"
             Dim errormsg As String = "[MVSP000]"
             Dim returnbyte As Integer = 0
-            Dim rtncount As Integer = 0
 
             'wait for the start of the response
             While Not strrec.Contains(errormsg)
@@ -1484,7 +1476,6 @@ Public Class Pick
     Private Function TransactionCore(ByVal cmd) As Boolean
         '------------------------------------------------------
 
-        Dim Mv2comm As String
         Dim mv2rec As String
 
         ' this command is only available as of MVSP Server 1.4
@@ -1955,7 +1946,6 @@ Public Class Pick
     ''' <param name="ValidateCertFunction">Function name</param>
     Public Sub SetValidateCertLevel(ByVal eValidateCertLevel As eValidateCertLevel, Optional ByVal ValidateCertFunction As ValidateCertificateFunction = Nothing)
         m_eValidateCertLevel = eValidateCertLevel
-        m_ValidateCertFunction = Nothing
         m_ValidateCertFunction = ValidateCertFunction
     End Sub
 
@@ -1979,8 +1969,7 @@ Public Class Pick
     ''' <param name="noParameters">Number of parameters passed to the rule module</param>
     ''' <returns>mvSubroutine object</returns>
     Public Function MvSub(ByVal ruleModule As String, ByVal noParameters As Integer) As mvSubroutine
-        rmtmp = New mvSubroutine(ruleModule, noParameters, Me)
-        MvSub = CType(rmtmp, mvSubroutine)
+        MvSub = New mvSubroutine(ruleModule, noParameters, Me)
     End Function
 
     ''' <summary>
@@ -2274,7 +2263,7 @@ Public Class Pick
                     ' this code needs to send something to the server to make it close down properly
                     ' otherwise the server gets board with the connecting client still blocking on a socket call
                     SendDataText("")
-                    Dim b As Boolean = CloseConnection()
+                    CloseConnection()
                     SetErrorCode(2008, ret)  ' error retrieving handle for current session
                     Return False
                 End If
@@ -2287,7 +2276,7 @@ Public Class Pick
                             ' this code needs to send something to the server to make it close down properly
                             ' otherwise the server gets board with the connecting client still blocking on a socket call
                             SendDataText("")
-                            Dim b As Boolean = CloseConnection()
+                            CloseConnection()
                             SetErrorCode(2008, ret)  ' error retrieving handle for current session
                             Return False
                         End If
@@ -2322,7 +2311,7 @@ Public Class Pick
                             Exit For
                         Else
                             'error so shutdown
-                            Dim b As Boolean = CloseConnection()
+                            CloseConnection()
                             SetErrorCode(CInt(ConnectError(id)))
                             Return False
                         End If
@@ -2330,7 +2319,6 @@ Public Class Pick
                 Next
             Else
                 'turbo mode
-                Dim readmode As Boolean = False 'to detect when we are ready to log onto mvsp essentatil items for all errors and success
                 If responsedata.Contains("D3 Socket Server") Then
                     SendDataText("{MVSP,NULL,MVSP,NULL}")
                     responsedata = ReadData(True)
@@ -2359,17 +2347,17 @@ Public Class Pick
                 End If
                 If responsedata.Contains("ERROR: Bad Account or Account Password") Or _
                         responsedata.Contains("USER-ID?") Then
-                    Dim b As Boolean = CloseConnection()
+                    CloseConnection()
                     SetErrorCode(2003)
                     Return False
                 End If
                 If responsedata.Contains("unavailable on Server") Then
-                    Dim b As Boolean = CloseConnection()
+                    CloseConnection()
                     SetErrorCode(2006)
                     Return False
                 End If
                 If responsedata.Contains("PickDP Server") Then
-                    Dim b As Boolean = CloseConnection()
+                    CloseConnection()
                     SetErrorCode(2007)
                     Return False
                 End If
@@ -2419,7 +2407,7 @@ Public Class Pick
             Else
                 ' No we are not so close everything down and send back the call
                 Try
-                    Dim b As Boolean = CloseConnection()
+                    CloseConnection()
                     intDBConnected = False
                     Return False
                 Catch ex As Exception
@@ -2514,10 +2502,7 @@ Public Class Pick
         m_bValidateCertReceived = True
         If m_eValidateCertLevel = eValidateCertLevel.ValidateCertLevelValidate OrElse m_eValidateCertLevel = eValidateCertLevel.ValidateCertLevelRequired Then
             If m_ValidateCertFunction Is Nothing Then
-                Dim effectiveDate As String = certificate.GetEffectiveDateString()
                 Dim expirationDate As String = certificate.GetExpirationDateString()
-                Dim Subject As String = certificate.Subject
-                Dim Issuer As String = certificate.Issuer
                 If DateTime.Parse(expirationDate) > Date.Now AndAlso sslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
                     Return True
                 Else
@@ -2602,7 +2587,6 @@ Public Class Pick
         Dim ReplyText As String = ""
         Dim bwrite As BinaryReader
 
-        Dim result As Integer
         Dim index As Integer = 0
         Dim indexmark As Integer = 0
         Dim interruptCheckIntervalCtl As Integer = 3
@@ -2640,9 +2624,7 @@ Public Class Pick
                 Dim resultsize As Integer = 0
                 Dim returnindex As Integer = -1
                 Dim datareceived As Boolean = False
-                Dim vRead() As String
                 Dim logData As String = ""
-                Dim invalidReadData As Boolean = False
 
                 'Wait until either</response>|</errormessage> returned or Timeout event ---------------------
                 If bSsl Then
@@ -3055,7 +3037,6 @@ Public Class Pick
         Dim sockethandle As IntPtr
         sockethandle = tcpcli.Client.Handle
         Dim cr As Byte = 13
-        Dim result As Integer
         Try
             Select Case connectLicenseType
                 'this code works with the support connection parameter to specify user licensing
@@ -3285,7 +3266,6 @@ Public Class Pick
         Dim env As String = ""
         Dim pib() As String
         Dim envarr() As String
-        Dim returnstring As String
 
         intServerVersion = mvspfunctions.Extract(instr, 1)
         plat = mvspfunctions.Extract(instr, 2)
@@ -3316,7 +3296,6 @@ Public Class Pick
         'pass version information back to the server to store in the database for limited traceability
         mvspName = mvspName & ChrW(254) & TIGRCommmon.localusername & ChrW(254) & TIGRCommmon.localhostname & ChrW(254) & TIGRCommmon.appname & ChrW(254) & ".NET" & ChrW(254) & clientversion
         SendData("LOGON" & " " & mvspName)
-        Dim logonresult As String
 
         If (ReadData(False)).Contains("LOGON OK") Then
             Return True
@@ -3641,7 +3620,6 @@ Public Class Pick
     'for complex system issues that cannot be reproduced in DEV
     Private Sub MVSPLog(ByVal text As String, ByVal location As String)
         If MVSPLogFlag = True Then
-            Dim appLog As New EventLog
             Dim value As Integer
             Dim byteArray(text.Length) As Byte
             Dim ctr As Integer
