@@ -877,9 +877,9 @@ Public Class Pick
     Public Function FileWriteu(ByVal filePath As String, ByVal itemId As String, ByVal itemBody As String) As Boolean
         '--------------------------------------------------
 
-        Dim FileCc As String
-        FileCc = "WRITEU"
-        Corefile(FileCc, filePath, itemId & ChrW(254) & itemBody)
+        Dim FileCmd As String
+        FileCmd = "WRITEU"
+        Corefile(FileCmd, filePath, itemId & ChrW(254) & itemBody)
         FileWriteu = (intStatusCode = 0)
 
     End Function
@@ -2585,7 +2585,7 @@ Public Class Pick
     Private Function ReadData(ByVal connecting As Boolean, Optional ByVal pingCheck As Boolean = False) As String
         ' Read data until</response> string is encountered or a Socket Error occurs
         Dim ReplyText As String = ""
-        Dim bwrite As BinaryReader
+        Dim bread As BinaryReader
 
         Dim index As Integer = 0
         Dim indexmark As Integer = 0
@@ -2617,7 +2617,7 @@ Public Class Pick
             intDBConnected = False
         Else
             Try
-                bwrite = New BinaryReader(ns)
+                bread = New BinaryReader(ns)
                 Dim delimiter As String = "[MVSP001]"
                 Dim linedata As New StringBuilder
                 Dim bytes(1024) As Byte
@@ -3321,7 +3321,7 @@ Public Class Pick
         Dim Mv2comm As String
         Dim mv2rec As String
         Dim logtoResult As Boolean = False
-        Dim bParen As String = "þ"
+        Dim ctrlFM As String = "þ"
         Dim logtoMode As String = "0"
 
         intStatusCode = 0
@@ -3341,7 +3341,7 @@ Public Class Pick
             Return logtoResult
         End If
 
-        If accountName.Contains(bParen) Then
+        If accountName.Contains(ctrlFM) Then
             logtoMode = mvspfunctions.Extract(accountName, 2)
             accountName = mvspfunctions.Extract(accountName, 1)
         End If
@@ -3390,7 +3390,7 @@ Public Class Pick
         Dim Mv2comm As String
         Dim mv2rec As String
         Dim logtoResult As Boolean = False
-        Dim bParen As String = "þ"
+        Dim ctrlFM As String = "þ"
         Dim logtoMode As String = "0"
 
         intStatusCode = 0
@@ -3410,7 +3410,7 @@ Public Class Pick
             Return logtoResult
         End If
 
-        If accountName.Contains(bParen) Then
+        If accountName.Contains(ctrlFM) Then
             logtoMode = mvspfunctions.Extract(accountName, 2)
             accountName = mvspfunctions.Extract(accountName, 1)
         End If

@@ -1525,9 +1525,9 @@ Public Class PickPool
         If nConnectWaitersCount > 0 Then
             Try
                 'signal all waiters
-                For Each m_ConnectWaitObject As PoolWaiter In m_ConnectWaiters
-                    m_ConnectWaitObject.SetSignal()
-                Next m_ConnectWaitObject
+                For Each ConnectWaitObject As PoolWaiter In m_ConnectWaiters
+                    ConnectWaitObject.SetSignal()
+                Next ConnectWaitObject
 
                 'wait for a while and start the timer to exit if timer expires
                 m_bWaitTimerExpired = False
@@ -1543,11 +1543,11 @@ Public Class PickPool
                     Thread.Sleep(c_nReleaseRequestsSleepTime)
 
                     nClosed = 0
-                    For Each m_ConnectWaitObject As PoolWaiter In m_ConnectWaiters
-                        If (m_ConnectWaitObject.Closed = True) Then
+                    For Each ConnectWaitObject As PoolWaiter In m_ConnectWaiters
+                        If (ConnectWaitObject.Closed = True) Then
                             nClosed += 1
                         End If
-                    Next m_ConnectWaitObject
+                    Next ConnectWaitObject
                 Loop While nClosed < m_ConnectWaiters.Count AndAlso m_bWaitTimerExpired = False
 
                 'disable timer
@@ -1753,7 +1753,6 @@ Public Class PickPool
         LogDebugMessage("ResetContent()", True)
         ResetContent = True
         Dim sUserName As String = ""
-        Dim sStringVar As String = Chr(254)      'attribute mark delimeter character
 
         If MvspPick IsNot Nothing Then
             Try
@@ -1766,7 +1765,7 @@ Public Class PickPool
                     If (MvspPick.mvsp832) AndAlso (MvspPick.platform.ToLower() = "d3") Then
                         ' On D3, when mvsp832 returns True, the account name is followed by the
                         ' attribute mark and 1, and the WHO check is not used.
-                        ResetContent = MvspPick.Logto(m_sAcctName & sStringVar & "1", m_sAcctPassword, useTimeout)
+                        ResetContent = MvspPick.Logto(m_sAcctName & am & "1", m_sAcctPassword, useTimeout)
 
                         If ResetContent = False Then
                             nStatusCode = c_nError_ResetFailed
