@@ -21,9 +21,9 @@ Public Class Pick
     Dim configDoc As XmlDocument = New XmlDocument
     Dim msgDoc As XmlDocument = New XmlDocument
     Dim conDoc As XmlDocument = New XmlDocument
-    Dim xmlConfigFile As String = TIGRCommmon.xmlFileDir & "config.xml"
-    Dim xmlMsgFile As String = TIGRCommmon.xmlFileDir & "messages.xml"
-    Dim xmlConnectFile As String = TIGRCommmon.xmlFileDir & "connect.xml"
+    Dim xmlConfigFile As String = TIGRCommon.xmlFileDir & "config.xml"
+    Dim xmlMsgFile As String = TIGRCommon.xmlFileDir & "messages.xml"
+    Dim xmlConnectFile As String = TIGRCommon.xmlFileDir & "connect.xml"
     Dim confignd As XmlElement
     Dim messagend As XmlElement
     Dim connectnd As XmlElement
@@ -657,8 +657,8 @@ Public Class Pick
             ' Create directories if missing
             '---------------------------------------------------------
             Try
-                Directory.CreateDirectory(TIGRCommmon.appDir & "\WelraVo")
-                Directory.CreateDirectory(TIGRCommmon.appDir & "\WelraVo\MVSP")
+                Directory.CreateDirectory(TIGRCommon.appDir & "\WelraVo")
+                Directory.CreateDirectory(TIGRCommon.appDir & "\WelraVo\MVSP")
             Catch ex As Exception
             End Try
 
@@ -2152,8 +2152,8 @@ Public Class Pick
         If Not m_mvspPickPool Is Nothing Then
             Try
                 bWcf = False
-                ReConnect = ConnectCore(m_mvspPickPool.ConnextProperties.HostName, m_mvspPickPool.ConnextProperties.HostPort, m_mvspPickPool.ConnextProperties.UserName,
-                                m_mvspPickPool.ConnextProperties.UserPassword, m_mvspPickPool.ConnextProperties.SslConnect, m_mvspPickPool.ConnextProperties.LicenseType)
+                ReConnect = ConnectCore(m_mvspPickPool.ConnectProperties.HostName, m_mvspPickPool.ConnectProperties.HostPort, m_mvspPickPool.ConnectProperties.UserName,
+                                m_mvspPickPool.ConnectProperties.UserPassword, m_mvspPickPool.ConnectProperties.SslConnect, m_mvspPickPool.ConnectProperties.LicenseType)
                 If ReConnect = True Then
                     If m_mvspPickPool.AcctName <> "" Then
                         If m_mvspPickPool.AcctName.ToLower <> "mvsp" Then
@@ -3294,7 +3294,7 @@ Public Class Pick
         intStatusCode = 0
 
         'pass version information back to the server to store in the database for limited traceability
-        mvspName = mvspName & ChrW(254) & TIGRCommmon.localusername & ChrW(254) & TIGRCommmon.localhostname & ChrW(254) & TIGRCommmon.appname & ChrW(254) & ".NET" & ChrW(254) & clientversion
+        mvspName = mvspName & ChrW(254) & TIGRCommon.localusername & ChrW(254) & TIGRCommon.localhostname & ChrW(254) & TIGRCommon.appname & ChrW(254) & ".NET" & ChrW(254) & clientversion
         SendData("LOGON" & " " & mvspName)
 
         If (ReadData(False)).Contains("LOGON OK") Then
@@ -3628,7 +3628,7 @@ Public Class Pick
             Next
 
             Dim logentry As String = ""
-            logentry = "Application: " & TIGRCommmon.appname & vbCrLf & _
+            logentry = "Application: " & TIGRCommon.appname & vbCrLf & _
                 "Client version: " & clientversion & vbCrLf & _
                 "Mode: " & location & vbCrLf
             logentry = logentry & _
@@ -4116,8 +4116,8 @@ Public Class Pick
         LicenseTypeConnectPool = 2
     End Enum
 
-    Private Enum ePacketComand
-        PacketComandTimeout = 1
+    Private Enum ePacketCommand
+        PacketCommandTimeout = 1
     End Enum
 #End Region
 

@@ -205,7 +205,7 @@ Public Class PickPool
     End Property
 
     'connect properties object
-    Friend ReadOnly Property ConnextProperties As ConnectProperties
+    Friend ReadOnly Property ConnectProperties As ConnectProperties
         Get
             Return m_ConnectProperties
         End Get
