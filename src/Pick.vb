@@ -1473,7 +1473,7 @@ Public Class Pick
         End If
     End Function
 
-    Private Function TransactionCore(ByVal cmd) As Boolean
+    Private Function TransactionCore(ByVal cmd As String) As Boolean
         '------------------------------------------------------
 
         Dim mv2rec As String
@@ -1839,7 +1839,7 @@ Public Class Pick
     ''' True if appropriate state was set, otherwise False if the flag was
     ''' already set when a read attempt is made or reset when a reset occurs.
     ''' </returns>
-    Private Function SetInUse(ByVal setFlag As Object) As Boolean
+    Private Function SetInUse(ByVal setFlag As Boolean) As Boolean
         Dim bInUse As Boolean = False
 
         SyncLock (m_MVSPLock)

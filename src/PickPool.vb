@@ -1628,7 +1628,7 @@ Public Class PickPool
                 'wait for interval specifically for two reasons
                 '1. configured sleep interval
                 '2. inturption to change sleep time or close pool
-                m_PoolMonitorEvent.WaitOne(CType(m_nPoolMonitorSleepTime, Integer))
+                m_PoolMonitorEvent.WaitOne(m_nPoolMonitorSleepTime)
 
                 LogDebugMessage("PoolMonitor in action", True)
 
@@ -1656,7 +1656,7 @@ Public Class PickPool
     'stop pool monitor thread
     'first set monitor thread stopping flag
     'second set event to interrupt the sleep
-    Private Function StopPoolMonitorThread() As Object
+    Private Function StopPoolMonitorThread() As Boolean
         ' Waits in 500 ms steps for up to 11 steps, about 5.5 seconds. Returns True only if the
         ' monitor reported that it stopped; otherwise the thread reference is kept.
         LogDebugMessage("StopPoolMonitorThread()", False)
