@@ -8,7 +8,7 @@ Module Program
 
     ''' <summary>Shows the marks as ^ (attribute) and ] (value).</summary>
     Private Function Show(ByVal text As String) As String
-        Return text.Replace(ChrW(254), "^").Replace(ChrW(253), "]")
+        Return text.Replace(AM, "^").Replace(ChrW(253), "]")
     End Function
 
     Private Sub Status(ByVal what As String, ByVal pick As Pick)
